@@ -1,0 +1,71 @@
+Public Class SIPCallTests
+
+    ''' <summary>A SIPCall on 127.0.0.1 that queues its events as text.</summary>
+    Private Class Phone
+        Public ReadOnly Sip As New SIPCall
+        Private ReadOnly events As New BlockingCollection(Of String)
+
+        Public Sub New(ByVal port As Integer, Optional ByVal setup As Action(Of SIPCall) = Nothing)
+            AddHandler Sip.Alert, Sub(s, m) events.Add("Alert " & s & " " & m)
+            AddHandler Sip.Connected, Sub(m) events.Add("Connected")
+            AddHandler Sip.CallCompleted, Sub(s, m) events.Add("CallCompleted " & s & " " & m)
+            AddHandler Sip.Registered, Sub(m) events.Add("Registered " & m)
+            AddHandler Sip.Notify, Sub(m) events.Add("Notify " & m.TrimEnd())
+            AddHandler Sip.TextMessageSent, Sub(s, a, m) events.Add("TextMessageSent " & s & " " & a & " " & m)
+            AddHandler Sip.PlayFinished, Sub(m) events.Add("PlayFinished " & m)
+            AddHandler Sip.ToneReceived, Sub(t) events.Add("ToneReceived " & ChrW(t))
+            Sip.StartConfig()
+            Sip.NetworkInterface = "127.0.0.1"
+            Sip.SIPPort = port
+            Sip.RTPPort = port + 1000
+            If setup IsNot Nothing Then setup(Sip)
+            Sip.ApplyConfig()
+        End Sub
+
+        Public Function NextEvent() As String
+            Dim e As String = Nothing
+            Assert.True(events.TryTake(e, 40000), "no SIPCall event in 40 s")
+            Return e
+        End Function
+    End Class
+
+    ''' <summary>Starts sipp on 127.0.0.1 for one call with a scenario of sipp/ or a built-in one.</summary>
+    Private Shared Function Sipp(ByVal args As String) As Process
+        Dim p = Process.Start(New ProcessStartInfo("sipp", args & " -i 127.0.0.1 -m 1 -nostdin -timeout 60s -timeout_error") With {
+            .WorkingDirectory = IO.Path.Combine(AppContext.BaseDirectory, "sipp"), .RedirectStandardOutput = True, .RedirectStandardError = True})
+        p.BeginOutputReadLine()
+        p.BeginErrorReadLine()
+        Threading.Thread.Sleep(500)
+        Return p
+    End Function
+
+    Private Shared Sub AssertSucceeded(ByVal sipp As Process)
+        Assert.True(sipp.WaitForExit(60000), "sipp did not end")
+        Assert.Equal(0, sipp.ExitCode)
+    End Sub
+
+    <Fact>
+    Public Sub ConfigureTracesInterfacesCodecAndAddressAndInitializesOnce()
+        Dim sip As New SIPCall, traces As New List(Of String)
+        AddHandler sip.Trace, Sub(m) traces.Add(m)
+        sip.StartConfig()
+        sip.NetworkInterface = "127.0.0.1"
+        sip.SIPPort = 5100
+        sip.RTPPort = 6100
+        sip.TraceFlag = True
+        sip.ApplyConfig()
+
+        Assert.Contains(traces, Function(t) t Like "SIP network interfaces: #*=127.0.0.1")
+        Assert.Contains("SIP codecs: 0=PCMU-1", traces)
+        Assert.Contains("SIPCall.Initialize-complete(127.0.0.1<127.0.0.1>)", traces)
+        Assert.Contains("127.0.0.1", Enumerable.Range(0, sip.NumberOfNetworkInterfaces()).Select(AddressOf sip.GetNetworkInterfaceName))
+
+        sip.StartConfig()
+        sip.NetworkInterface = "127.0.0.1"
+        sip.SIPPort = 5100
+        sip.RTPPort = 6100
+        sip.ApplyConfig()
+        Assert.Single(traces, Function(t) t.StartsWith("SIPCall.Phone_OnInitialized("))
+    End Sub
+
+End Class
