@@ -40,7 +40,9 @@ Public Class SIPCallTests
     End Function
 
     Private Shared Sub AssertSucceeded(ByVal sipp As Process)
-        Assert.True(sipp.WaitForExit(60000), "sipp did not end")
+        Dim ended = sipp.WaitForExit(60000)
+        If Not ended Then sipp.Kill()
+        Assert.True(ended, "sipp did not end")
         Assert.Equal(0, sipp.ExitCode)
     End Sub
 
@@ -66,6 +68,42 @@ Public Class SIPCallTests
         sip.RTPPort = 6100
         sip.ApplyConfig()
         Assert.Single(traces, Function(t) t.StartsWith("SIPCall.Phone_OnInitialized("))
+    End Sub
+
+    <Fact>
+    Public Sub RegistersWithDigestAnswerToTheChallenge()
+        Dim registrar = Sipp("-sf register.xml -p 5201")
+        Dim phone As New Phone(5200, Sub(s)
+                                         s.RegDomain = "127.0.0.1:5201"
+                                         s.RegUser = "100"
+                                         s.RegAuthId = "alice"
+                                         s.RegPass = "secret"
+                                         s.RegRealm = "cyvalor.test"
+                                     End Sub)
+        Assert.Equal("Registered OK", phone.NextEvent())
+        AssertSucceeded(registrar)
+    End Sub
+
+    <Fact>
+    Public Sub TextMessageReportsAcceptedAndRefused()
+        Dim phone As New Phone(5210)
+        Dim far = Sipp("-sf message.xml -p 5211")
+        phone.Sip.SendTextMsg("sip:bob@127.0.0.1:5211", "disk full")
+        Assert.Equal("TextMessageSent 1 sip:bob@127.0.0.1:5211 OK", phone.NextEvent())
+        AssertSucceeded(far)
+
+        far = Sipp("-sf message.xml -p 5211")
+        phone.Sip.SendTextMsg("bob@127.0.0.1:5211", "disk full, refused")
+        Assert.Equal("TextMessageSent 0 bob@127.0.0.1:5211 Not Found", phone.NextEvent())
+        AssertSucceeded(far)
+    End Sub
+
+    <Fact>
+    Public Sub NotifyFromTheServerRaisesNotify()
+        Dim phone As New Phone(5220)
+        Dim server = Sipp("127.0.0.1:5220 -sf notify.xml -p 5221")
+        Assert.Equal("Notify Messages-Waiting: yes", phone.NextEvent())
+        AssertSucceeded(server)
     End Sub
 
 End Class
