@@ -106,4 +106,50 @@ Public Class SIPCallTests
         AssertSucceeded(server)
     End Sub
 
+    <Fact>
+    Public Sub AnsweredCallEndsOnDisconnect()
+        Dim far = Sipp("-sn uas -p 5231")
+        Dim phone As New Phone(5230)
+        phone.Sip.Connect("sip:bob@127.0.0.1:5231")
+        Assert.Equal("Alert 180 Ringing", phone.NextEvent())
+        Assert.Equal("Connected", phone.NextEvent())
+        phone.Sip.Disconnect()
+        Assert.Equal("CallCompleted 0 Call Completed", phone.NextEvent())
+        Assert.Equal(200, phone.Sip.OverallStatus)
+        AssertSucceeded(far)
+    End Sub
+
+    <Fact>
+    Public Sub FarEndHangsUp()
+        Dim far = Sipp("-sf hangup.xml -p 5241")
+        Dim phone As New Phone(5240)
+        phone.Sip.Connect("bob@127.0.0.1:5241")
+        Assert.Equal("Connected", phone.NextEvent())
+        Assert.Equal("CallCompleted 0 Call Completed", phone.NextEvent())
+        AssertSucceeded(far)
+    End Sub
+
+    <Fact>
+    Public Sub BusyCallAndEmptyTargetFail()
+        Dim far = Sipp("-sf busy.xml -p 5251")
+        Dim phone As New Phone(5250)
+        Assert.ThrowsAny(Of ArgumentException)(Sub() phone.Sip.Connect(""))
+        phone.Sip.Connect("bob@127.0.0.1:5251")
+        Assert.Equal("CallCompleted 486 Busy", phone.NextEvent())
+        Assert.Equal(486, phone.Sip.OverallStatus)
+        AssertSucceeded(far)
+    End Sub
+
+    <Fact>
+    Public Sub RingLimitCancelsTheCall()
+        Dim far = Sipp("-sf ring.xml -p 5261")
+        Dim phone As New Phone(5260)
+        phone.Sip.RingCount = 2
+        phone.Sip.Connect("bob@127.0.0.1:5261")
+        Assert.Equal("Alert 180 Ringing", phone.NextEvent())
+        Assert.Equal("Alert 180 Ringing", phone.NextEvent())
+        Assert.Equal("CallCompleted 480 Call not answered", phone.NextEvent())
+        AssertSucceeded(far)
+    End Sub
+
 End Class
