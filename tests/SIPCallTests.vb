@@ -107,12 +107,30 @@ Public Class SIPCallTests
     End Sub
 
     <Fact>
-    Public Sub AnsweredCallEndsOnDisconnect()
+    Public Sub AnsweredCallPlaysWavAndEndsOnDisconnect()
+        Dim wav = IO.Path.Combine(IO.Path.GetTempPath(), "cyvalor-tone.wav"), samples = 1000
+        Using w As New IO.BinaryWriter(IO.File.Create(wav))
+            w.Write("RIFF".ToCharArray())
+            w.Write(36 + 2 * samples)
+            w.Write("WAVEfmt ".ToCharArray())
+            For Each n In {16, &H10001, 8000, 16000, &H100002}
+                w.Write(n)
+            Next
+            w.Write("data".ToCharArray())
+            w.Write(2 * samples)
+            For i = 1 To samples
+                w.Write(CShort(8000 * Math.Sin(i / 3)))
+            Next
+        End Using
         Dim far = Sipp("-sn uas -p 5231")
         Dim phone As New Phone(5230)
+        Assert.Equal(-1, phone.Sip.PlayFile(wav))
         phone.Sip.Connect("sip:bob@127.0.0.1:5231")
         Assert.Equal("Alert 180 Ringing", phone.NextEvent())
         Assert.Equal("Connected", phone.NextEvent())
+        Assert.Equal(0, phone.Sip.PlayFile(wav))
+        Assert.Equal("PlayFinished " & wav, phone.NextEvent())
+        Assert.Equal(-1, phone.Sip.PlayFile("/no/such.wav"))
         phone.Sip.Disconnect()
         Assert.Equal("CallCompleted 0 Call Completed", phone.NextEvent())
         Assert.Equal(200, phone.Sip.OverallStatus)
@@ -120,11 +138,12 @@ Public Class SIPCallTests
     End Sub
 
     <Fact>
-    Public Sub FarEndHangsUp()
+    Public Sub FarEndSendsToneAndHangsUp()
         Dim far = Sipp("-sf hangup.xml -p 5241")
         Dim phone As New Phone(5240)
         phone.Sip.Connect("bob@127.0.0.1:5241")
         Assert.Equal("Connected", phone.NextEvent())
+        Assert.Equal("ToneReceived 1", phone.NextEvent())
         Assert.Equal("CallCompleted 0 Call Completed", phone.NextEvent())
         AssertSucceeded(far)
     End Sub
