@@ -248,6 +248,8 @@ Public Class SIPCall
 
     Private Sub Phone_OnInitialized(ByVal Msg As String) Handles Phone.OnInitialized
         MyTrace("SIPCall.Phone_OnInitialized(" & Msg & ")")
+
+        RaiseEvent Initialized(Msg)
     End Sub
 
     Private Sub Phone_OnPhoneNotify(ByVal Msg As String) Handles Phone.OnPhoneNotify

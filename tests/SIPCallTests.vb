@@ -48,8 +48,9 @@ Public Class SIPCallTests
 
     <Fact>
     Public Sub ConfigureTracesInterfacesCodecAndAddressAndInitializesOnce()
-        Dim sip As New SIPCall, traces As New List(Of String)
+        Dim sip As New SIPCall, traces As New List(Of String), initialized = 0
         AddHandler sip.Trace, Sub(m) traces.Add(m)
+        AddHandler sip.Initialized, Sub(m) initialized += 1
         sip.StartConfig()
         sip.NetworkInterface = "127.0.0.1"
         sip.SIPPort = 5100
@@ -67,7 +68,7 @@ Public Class SIPCallTests
         sip.SIPPort = 5100
         sip.RTPPort = 6100
         sip.ApplyConfig()
-        Assert.Single(traces, Function(t) t.StartsWith("SIPCall.Phone_OnInitialized("))
+        Assert.Equal(1, initialized)
     End Sub
 
     <Fact>
