@@ -7,7 +7,7 @@ Public Enum LogLevelType
     LOG_LEVEL_MAX = 5
 End Enum
 
-''' <summary>The phone's settings. Strings are empty and numbers 0 until set.</summary>
+' The phone's settings. Strings are empty and numbers 0 until set.
 Public Class CConfig
     Public LicenseUserId As String = "", LicenseKey As String = "", UserAgent As String = "", CallerId As String = ""
     Public ListenPort As Integer, RtpStartPort As Integer, RegExpire As Integer
@@ -16,7 +16,7 @@ Public Class CConfig
     Public ProxyDomain As String = "", ProxyUser As String = "", ProxyPass As String = ""
     Public LogLevel As LogLevelType
 
-    ''' <summary>This machine's IPv4 addresses, loopback included.</summary>
+    ' This machine's IPv4 addresses, loopback included.
     Private Shared Function Addresses() As List(Of String)
         Return (From n In NetworkInformation.NetworkInterface.GetAllNetworkInterfaces()
                 From u In n.GetIPProperties().UnicastAddresses
@@ -45,7 +45,7 @@ Public Class CConfig
         Return {1}(Index)
     End Function
 
-    ''' <summary>ActiveNetworkInterface, or when empty the first address that is not loopback.</summary>
+    ' ActiveNetworkInterface, or when empty the first address that is not loopback.
     Friend Function LocalAddress() As String
         If ActiveNetworkInterface <> "" Then Return ActiveNetworkInterface
         Return If(Addresses().FirstOrDefault(Function(a) Not a.StartsWith("127.")), "127.0.0.1")
@@ -74,7 +74,7 @@ Public Class CAbtoPhoneClass
 
     Public RecordMuted As Integer, PlaybackMuted As Integer
 
-    ''' <summary>A client transaction; for an INVITE also the call it starts.</summary>
+    ' A client transaction; for an INVITE also the call it starts.
     Private Class Tx
         Public Method, Target, Uri, ToHdr, CallId, FromTag, Branch As String
         Public Extra As String = "", Auth As String = "", Body As String = "", ContentType As String = ""
@@ -91,7 +91,7 @@ Public Class CAbtoPhoneClass
     Private regTimer As Timer
     Private calls As Integer
 
-    ''' <summary>The pending settings: ApplyConfig takes them, CancelConfig drops them.</summary>
+    ' The pending settings: ApplyConfig takes them, CancelConfig drops them.
     Public ReadOnly Property Config As CConfig
         Get
             Return pending
@@ -124,13 +124,11 @@ Public Class CAbtoPhoneClass
     End Function
 
     Private Sub Bind()
-        Dim old = {sip, rtp}
-        localAddr = cfg.LocalAddress()
-        Dim addr = IPAddress.Parse(localAddr)
+        Dim oldSip = sip, oldRtp = rtp, addr = IPAddress.Parse(cfg.LocalAddress())
         sip = Nothing : rtp = Nothing
-        For Each s In old
-            If s IsNot Nothing Then s.Close()
-        Next
+        oldSip?.Close()
+        oldRtp?.Close()
+        localAddr = addr.ToString()
         sip = New UdpClient(New IPEndPoint(addr, cfg.ListenPort))
         rtp = New UdpClient(New IPEndPoint(addr, cfg.RtpStartPort))
         bound = BindKey()
@@ -165,7 +163,7 @@ Public Class CAbtoPhoneClass
         Return sip.Client.LocalEndPoint.ToString()
     End Function
 
-    ''' <summary>With StunServer the address a STUN binding request maps to, else the SIP socket's own.</summary>
+    ' With StunServer the address a STUN binding request maps to, else the SIP socket's own.
     Public Function RetrieveExternalAddress() As String
         If cfg.StunServer = "" Then Return CType(sip.Client.LocalEndPoint, IPEndPoint).Address.ToString()
         Using u As New UdpClient(New IPEndPoint(IPAddress.Parse(localAddr), 0))
@@ -183,9 +181,9 @@ Public Class CAbtoPhoneClass
             Dim p = 20
             Do While p + 12 <= r.Length
                 Dim kind = r(p) * 256 + r(p + 1), size = r(p + 2) * 256 + r(p + 3)
-                ' XOR-MAPPED-ADDRESS holds the address XORed with the magic cookie; MAPPED-ADDRESS plain.
-                If (kind = &H20 OrElse kind = 1) AndAlso r(p + 5) = 1 Then
-                    Return String.Join(".", Enumerable.Range(0, 4).Select(Function(i) r(p + 8 + i) Xor If(kind = 1, 0, req(4 + i))))
+                ' XOR-MAPPED-ADDRESS holds the IPv4 address XORed with the magic cookie.
+                If kind = &H20 AndAlso r(p + 5) = 1 Then
+                    Return String.Join(".", Enumerable.Range(0, 4).Select(Function(i) r(p + 8 + i) Xor req(4 + i)))
                 End If
                 p += 4 + ((size + 3) And Not 3)
             Loop
@@ -236,7 +234,7 @@ Public Class CAbtoPhoneClass
         Return s & "Content-Length: " & Encoding.UTF8.GetByteCount(body) & vbCrLf & vbCrLf & body
     End Function
 
-    ''' <summary>"sip:user@host[:port]", "user@host[:port]" or "user" (at RegDomain); sent to ProxyDomain when set.</summary>
+    ' "sip:user@host[:port]", "user@host[:port]" or "user" (at RegDomain); sent to ProxyDomain when set.
     Private Function NewTx(ByVal method As String, ByVal target As String) As Tx
         If String.IsNullOrEmpty(target) Then Throw New ArgumentException("No target given", NameOf(target))
         Dim u = If(target.StartsWith("sip:", StringComparison.OrdinalIgnoreCase), target.Substring(4), target)
@@ -292,7 +290,7 @@ Public Class CAbtoPhoneClass
         Finish(t, code, reason, m)
     End Sub
 
-    ''' <summary>Sends the request once more with MD5 digest credentials; False when they don't fit.</summary>
+    ' Sends the request once more with MD5 digest credentials; False when they don't fit.
     Private Function Authorize(ByVal t As Tx, ByVal m As SipMessage, ByVal proxy As Boolean) As Boolean
         Dim challenge = m.H(If(proxy, "Proxy-Authenticate", "WWW-Authenticate")), realm = Param(challenge, "realm")
         Dim regAuth = Not proxy OrElse cfg.ProxyUser = ""
@@ -315,7 +313,7 @@ Public Class CAbtoPhoneClass
         Return Convert.ToHexString(Security.Cryptography.MD5.HashData(Encoding.UTF8.GetBytes(s))).ToLowerInvariant()
     End Function
 
-    ''' <summary>The final answer of a client transaction; m is Nothing when none came.</summary>
+    ' The final answer of a client transaction; m is Nothing when none came.
     Private Sub Finish(ByVal t As Tx, ByVal code As Integer, ByVal reason As String, ByVal m As SipMessage)
         Select Case t.Method
             Case "REGISTER"
@@ -409,7 +407,7 @@ Public Class CAbtoPhoneClass
         End SyncLock
     End Sub
 
-    ''' <summary>Answered: BYE. Not answered: CANCEL, and the INVITE's end clears the call with 500.</summary>
+    ' Answered: BYE. Not answered: CANCEL, and the INVITE's end clears the call with 500.
     Public Sub HangUpLastCall()
         SyncLock gate
             Dim t = lastCall
@@ -443,7 +441,7 @@ Public Class CAbtoPhoneClass
         Next
     End Sub
 
-    ''' <summary>RTP telephone-events (payload type 101): one OnToneReceived per tone.</summary>
+    ' RTP telephone-events (payload type 101): one OnToneReceived per tone.
     Private Sub OnRtp(ByVal data As Byte(), ByVal from As IPEndPoint)
         Dim t = lastCall
         If data.Length < 16 OrElse (data(1) And &H7F) <> 101 OrElse data(12) > 15 Then Return
@@ -455,7 +453,7 @@ Public Class CAbtoPhoneClass
         RaiseEvent OnToneReceived(AscW("0123456789*#ABCD"(data(12))), t.Id, 1)
     End Sub
 
-    ''' <summary>0 when the WAV file starts playing into the answered call, -1 when it can't.</summary>
+    ' 0 when the WAV file starts playing into the answered call, -1 when it can't.
     Public Function PlayFile(ByVal path As String) As Integer
         Dim t = lastCall, audio As Byte()
         If t Is Nothing OrElse Not t.Answered OrElse t.Ended OrElse t.Rtp Is Nothing Then Return -1
@@ -470,7 +468,7 @@ Public Class CAbtoPhoneClass
         Return 0
     End Function
 
-    ''' <summary>The samples of an 8 kHz mono WAV file as u-law, or Nothing for any other format.</summary>
+    ' The samples of an 8 kHz mono WAV file as u-law, or Nothing for any other format.
     Private Shared Function ReadWav(ByVal path As String) As Byte()
         Dim b = File.ReadAllBytes(path), p = 12, format = 0, bits = 0
         If b.Length < 12 OrElse Encoding.ASCII.GetString(b, 0, 4) <> "RIFF" OrElse Encoding.ASCII.GetString(b, 8, 4) <> "WAVE" Then Return Nothing
@@ -491,7 +489,7 @@ Public Class CAbtoPhoneClass
         Return Nothing
     End Function
 
-    ''' <summary>G.711 u-law of one 16-bit sample.</summary>
+    ' G.711 u-law of one 16-bit sample.
     Private Shared Function ULaw(ByVal sample As Short) As Byte
         Dim s As Integer = sample, sign = 0, exponent = 7
         If s < 0 Then s = -s : sign = &H80
@@ -502,7 +500,7 @@ Public Class CAbtoPhoneClass
         Return CByte(Not (sign Or (exponent << 4) Or ((s >> (exponent + 3)) And &HF)) And &HFF)
     End Function
 
-    ''' <summary>160 samples every 20 ms as PCMU RTP to the far end's SDP address, then OnPlayFinished.</summary>
+    ' 160 samples every 20 ms as PCMU RTP to the far end's SDP address, then OnPlayFinished.
     Private Sub Play(ByVal t As Tx, ByVal audio As Byte(), ByVal path As String)
         Dim clock = Stopwatch.StartNew(), ssrc = Random.Shared.Next(), packet(171) As Byte, n = 0
         For offset = 0 To audio.Length - 1 Step 160
@@ -526,7 +524,7 @@ Public Class CAbtoPhoneClass
 
 #End Region
 
-    ''' <summary>A SIP message: its first line, headers in order and body.</summary>
+    ' A SIP message: its first line, headers in order and body.
     Private Class SipMessage
         Public First As String, Body As String = ""
         Private ReadOnly headers As New List(Of KeyValuePair(Of String, String))
