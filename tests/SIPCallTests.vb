@@ -29,13 +29,16 @@ Public Class SIPCallTests
         End Function
     End Class
 
-    ''' <summary>Starts sipp on 127.0.0.1 for one call with a scenario of sipp/ or a built-in one.</summary>
+    ''' <summary>Starts sipp on 127.0.0.1 for one call (a scenario of sipp/ or a built-in one) once it listens.</summary>
     Private Shared Function Sipp(ByVal args As String) As Process
         Dim p = Process.Start(New ProcessStartInfo("sipp", args & " -i 127.0.0.1 -m 1 -nostdin -timeout 60s -timeout_error") With {
             .WorkingDirectory = IO.Path.Combine(AppContext.BaseDirectory, "sipp"), .RedirectStandardOutput = True, .RedirectStandardError = True})
         p.BeginOutputReadLine()
         p.BeginErrorReadLine()
-        Threading.Thread.Sleep(500)
+        Dim port = CInt(Text.RegularExpressions.Regex.Match(args, "-p (\d+)").Groups(1).Value)
+        Do Until p.HasExited OrElse Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveUdpListeners().Any(Function(e) e.Port = port)
+            Threading.Thread.Sleep(50)
+        Loop
         Return p
     End Function
 

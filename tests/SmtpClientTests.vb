@@ -49,7 +49,7 @@ Public Class SmtpClientTests
 
         mail.Reset()
         mail.ToAddress = "ops@cyvalor.test"
-        Assert.NotEqual(0, mail.Send())
+        Assert.Equal(-1, mail.Send())
         Assert.Matches("^Failure sending mail\. \(.+\)$", mail.StatusMessage)
     End Sub
 
