@@ -94,8 +94,7 @@ Public Class SmtpClient
     ''' <summary>Sets or retrieves the mail from address.</summary>
     Public Property FromAddress As String
         Get
-            ' A new MailMessage has no From address, so read this only after it has been assigned.
-            Return Message.From.Address
+            Return Message.From?.Address
         End Get
         Set(value As String)
             Message.From = New System.Net.Mail.MailAddress(value)
@@ -104,7 +103,7 @@ Public Class SmtpClient
     ''' <summary>Sets or retrieves the mail reply-to address.</summary>
     Public Property ReturnAddress As String
         Get
-            Return Message.ReplyTo.Address
+            Return Message.ReplyTo?.Address
         End Get
         Set(value As String)
             Message.ReplyTo = New System.Net.Mail.MailAddress(value)
@@ -118,13 +117,14 @@ Public Class SmtpClient
         Set(value As String)
             ' Each assignment appends to the existing recipients rather than replacing them. Only
             ' Reset clears them.
-            Message.To.Add(value)
+            ' The collection itself separates addresses with commas.
+            Message.To.Add(Replace(value, ";", ","))
         End Set
     End Property
     ''' <summary>Sets or retrieves the mail sender address.</summary>
     Public Property SenderAddress As String
         Get
-            Return Message.Sender.Address
+            Return Message.Sender?.Address
         End Get
         Set(value As String)
             Message.Sender = New System.Net.Mail.MailAddress(value)
@@ -172,6 +172,8 @@ Public Class SmtpClient
             ' The file is opened when the attachment is created, so a missing or locked file fails
             ' here rather than at Send.
             Message.Attachments.Add(New System.Net.Mail.Attachment(FileName))
+            _Status = 0
+            _StatusMessage = "Success"
         Catch ex As Exception
             _Status = -1
             _StatusMessage = ex.Message
@@ -186,6 +188,10 @@ Public Class SmtpClient
         ' Server, credentials, addresses other than To, subject and body are kept for the next
         ' message.
         Message.To.Clear()
+        ' Disposing closes the attachments' files.
+        For Each Item As System.Net.Mail.Attachment In Message.Attachments
+            Item.Dispose()
+        Next
         Message.Attachments.Clear()
     End Sub
     ''' <summary>Sends an e-mail message using the SMTP protocol.</summary>

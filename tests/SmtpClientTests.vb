@@ -11,7 +11,7 @@ Public Class SmtpClientTests
                 .FromAddress = "alerts@cyvalor.test", .ReturnAddress = "reply@cyvalor.test", .SenderAddress = "sender@cyvalor.test",
                 .Subject = "Alert", .Body = "<b>disk full</b>", .BodyIsHtml = True}
             mail.ToAddress = "ops@cyvalor.test"
-            mail.ToAddress = "boss@cyvalor.test"
+            mail.ToAddress = "boss@cyvalor.test; cto@cyvalor.test"
             Assert.Equal(0, mail.AddAttachment(report))
             Assert.Equal(0, mail.Send())
             Assert.Equal("Success", mail.StatusMessage)
@@ -19,11 +19,12 @@ Public Class SmtpClientTests
             server.ClearReceivedEmail()
 
             mail.Reset()
+            IO.File.Open(report, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
             mail.ToAddress = "night@cyvalor.test"
             Assert.Equal(0, mail.Send())
 
             Dim second = server.ReceivedEmail.Single()
-            Assert.Equal({"ops@cyvalor.test", "boss@cyvalor.test"}, first.ToAddresses.Select(Function(a) a.Address))
+            Assert.Equal({"ops@cyvalor.test", "boss@cyvalor.test", "cto@cyvalor.test"}, first.ToAddresses.Select(Function(a) a.Address))
             Assert.Contains("Reply-To: reply@cyvalor.test", first.Data)
             Assert.Contains("Sender: sender@cyvalor.test", first.Data)
             Assert.Contains("text/html", first.Data)
@@ -46,6 +47,7 @@ Public Class SmtpClientTests
 
         Assert.Equal(-1, mail.AddAttachment("/no/such/file.txt"))
         Assert.Contains("file.txt", mail.StatusMessage)
+        Assert.Equal(0, mail.AddAttachment(IO.Path.GetTempFileName()))
 
         mail.Reset()
         mail.ToAddress = "ops@cyvalor.test"
