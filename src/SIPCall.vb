@@ -1,12 +1,12 @@
 Option Compare Text
 
 Imports SIPVoipSDK
-<Global.Microsoft.VisualBasic.ComClass("db76b1d5-a66e-4628-ac76-19cfb728b97c", "ae8df01a-b666-453c-8476-4c0b235c6744", "a57cff70-0781-4d45-8cc1-03a89641f95a")> _
+<ComClass(SIPCall.ClassId, SIPCall.InterfaceId, SIPCall.EventsId)> _
 Public Class SIPCall
 
     ''' <summary>
-    ''' These values must match the ComClass attribute above, or COM registration and event binding
-    ''' diverge.
+    ''' The ComClass attribute above takes these values; changing them breaks callers that are already
+    ''' registered.
     ''' </summary>
     Public Const ClassId As String = "db76b1d5-a66e-4628-ac76-19cfb728b97c"
     Public Const InterfaceId As String = "ae8df01a-b666-453c-8476-4c0b235c6744"
