@@ -172,7 +172,6 @@ Public Class SIPCall
 #Region "EventSink"
 
     Private Sub Phone_OnClearedCall(ByVal Msg As String, ByVal Status As Integer, ByVal LineId As Integer) Handles Phone.OnClearedCall
-        Dim stat2 As Integer
         ' OverallStatus keeps the untranslated SIP code, so a successful call reads 200 here while
         ' CallCompleted reports 0.
         pOverallStatus = Status
@@ -182,24 +181,23 @@ Public Class SIPCall
         ' its status translated; any other message reaches CallCompleted with its raw status and
         ' text.
         If Msg = "Call Completed" Then
-            stat2 = Status
-            If stat2 = 200 Then
+            If Status = 200 Then
                 Status = 0
-            ElseIf stat2 = 401 Then
+            ElseIf Status = 401 Then
                 Msg = "Unauthenticated"
-            ElseIf stat2 = 404 Then
+            ElseIf Status = 404 Then
                 Msg = "User not found"
-            ElseIf stat2 = 407 Then
+            ElseIf Status = 407 Then
                 Msg = "Authentication required"
-            ElseIf stat2 = 408 Then
+            ElseIf Status = 408 Then
                 Msg = "Request time-out"
-            ElseIf stat2 = 480 Then
+            ElseIf Status = 480 Then
                 Msg = "Call declined"
-            ElseIf stat2 = 484 Then
+            ElseIf Status = 484 Then
                 Msg = "Address incorrect"
-            ElseIf stat2 = 486 Then
+            ElseIf Status = 486 Then
                 Msg = "Busy"
-            ElseIf stat2 = 500 Then
+            ElseIf Status = 500 Then
                 ' OnRemoteAlerting hangs up once the ring limit is reached, so a 500 after that
                 ' point is reported as an unanswered call with status 480. Below the limit, the
                 ' 500 is kept.
@@ -209,13 +207,13 @@ Public Class SIPCall
                 Else
                     Msg = "Server or communication error"
                 End If
-            ElseIf stat2 = 503 Then
+            ElseIf Status = 503 Then
                 Msg = "Service Unavailable"
-            ElseIf stat2 = 504 Then
+            ElseIf Status = 504 Then
                 Msg = "Server time-out"
-            ElseIf stat2 = 513 Then
+            ElseIf Status = 513 Then
                 Msg = "Message too large"
-            ElseIf stat2 = 603 Then
+            ElseIf Status = 603 Then
                 Msg = "Call declined"
             End If
         End If
